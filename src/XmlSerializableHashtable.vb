@@ -39,7 +39,7 @@ Public Class XmlSerializableHashtable
             Return
         End If
         ' The loop ends at the enclosing end tag or at end of input, so it reads both a wrapped
-        ' table and a bare file fragment.
+        ' table and a bare file fragment; the Read after it consumes a wrapped table's end tag.
         While reader.NodeType <> System.Xml.XmlNodeType.EndElement AndAlso reader.NodeType <> System.Xml.XmlNodeType.None
             reader.ReadStartElement("KeyValuePair")
             ' The Type attribute sits on the Key element, so it is read before that element is
@@ -59,6 +59,7 @@ Public Class XmlSerializableHashtable
             Me.Add(key, value)
             reader.MoveToContent()
         End While
+        reader.Read()
     End Sub
 
     Public Sub WriteXml(ByVal filename As String)
