@@ -43,7 +43,7 @@ Public Class XmlSerializableHashtable
         While reader.NodeType <> System.Xml.XmlNodeType.EndElement AndAlso reader.NodeType <> System.Xml.XmlNodeType.None
             reader.ReadStartElement("KeyValuePair")
             ' The Type attribute sits on the Key element, so it is read before that element is
-            ' consumed; Type.GetType must resolve the written full name.
+            ' consumed; Type.GetType resolves the written assembly-qualified name.
             Dim keyType As Type = Type.GetType(reader.GetAttribute("Type"))
             reader.ReadStartElement("Key")
             Dim keySerializer As XmlSerializer = New XmlSerializer(keyType)
@@ -76,7 +76,7 @@ Public Class XmlSerializableHashtable
 
             Me.WriteXml(writer)
         Catch ex As Exception
-
+            Throw
         Finally
             If Not (writer Is Nothing) Then
                 writer.Close()
@@ -90,16 +90,16 @@ Public Class XmlSerializableHashtable
             writer.WriteStartElement("KeyValuePair")
             writer.WriteStartElement("Key")
             Dim keyType As Type = key.GetType()
-            writer.WriteAttributeString("Type", keyType.FullName)
+            writer.WriteAttributeString("Type", keyType.AssemblyQualifiedName)
             Dim keySerializer As XmlSerializer = New XmlSerializer(keyType)
             keySerializer.Serialize(writer, key)
             writer.WriteEndElement()
 
             writer.WriteStartElement("Value")
             Dim value As Object = Me(key)
-            ' Every value must be non-Nothing, because its runtime type is written.
-            Dim valueType As Type = value.GetType()
-            writer.WriteAttributeString("Type", valueType.FullName)
+            ' A Nothing value has no runtime type, so it is written as a nil Object.
+            Dim valueType As Type = If(value Is Nothing, GetType(Object), value.GetType())
+            writer.WriteAttributeString("Type", valueType.AssemblyQualifiedName)
             Dim valueSerializer As XmlSerializer = New XmlSerializer(valueType)
             valueSerializer.Serialize(writer, value)
             writer.WriteEndElement()

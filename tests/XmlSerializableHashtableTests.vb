@@ -8,19 +8,22 @@ Public Class XmlSerializableHashtableTests
 
     <Fact>
     Sub SavedTableLoadsWithItsEntriesAndTypes()
-        Dim table As New XmlSerializableHashtable From {{"one", 1}, {2, 2.5}}
+        Dim table As New XmlSerializableHashtable From {{"one", 1}, {2, 2.5}, {"none", Nothing}, {"holder", New Holder With {.Name = "n"}}}
         table.WriteXml(fileName)
         Dim loaded As New XmlSerializableHashtable()
         loaded.ReadXml(fileName)
-        Assert.Equal(2, loaded.Count)
+        Assert.Equal(4, loaded.Count)
         Assert.Equal(Of Object)(1, loaded("one"))
         Assert.Equal(Of Object)(2.5, loaded(2))
-        Assert.Equal(2, File.ReadAllLines(fileName).Count(Function(line) line = "<KeyValuePair>"))
+        Assert.Null(loaded("none"))
+        Assert.Equal(Of Object)("n", loaded("holder").Name)
+        Assert.Equal(4, File.ReadAllLines(fileName).Count(Function(line) line = "<KeyValuePair>"))
     End Sub
 
     <Fact>
-    Sub LoadThrowsOnMissingFileAndRepeatedKeysAndKeepsEmptyTable()
+    Sub SaveAndLoadThrowOnBadFilesAndRepeatedKeysAndKeepEmptyTable()
         Dim table As New XmlSerializableHashtable()
+        Assert.Throws(Of DirectoryNotFoundException)(Sub() table.WriteXml(Path.Combine(fileName & ".missing", "x.xml")))
         Assert.Throws(Of FileNotFoundException)(Sub() table.ReadXml(fileName & ".missing"))
         table.WriteXml(fileName)
         table.ReadXml(fileName)
